@@ -67,6 +67,8 @@ Public Class clsCliente
             ' in Mensaje.
             tcpClnt.Connect(Trim(IPDelHost), CInt(PuertoDelHost))
             Stm = tcpClnt.GetStream
+            Dim Lector As New Threading.Thread(AddressOf LeerSocket) With {.IsBackground = True}
+            Lector.Start()
             RaiseEvent ConexionRealizada()
             ' ConexionRealizada is raised before this flag is set, so its handlers still see
             ' EstoyConectado as False.
@@ -133,10 +135,10 @@ Public Class clsCliente
             Try
                 ReDim bytes(2048)
                 resultado = Stm.Read(bytes, 0, bytes.Length)
-                ' Trims the 2049-byte buffer to the bytes actually read; a read of 0 leaves an
-                ' empty array, which is never raised.
+                ' Trims the 2049-byte buffer to the bytes actually read; a read of 0 means the
+                ' destination closed the connection.
                 ReDim Preserve bytes(resultado - 1)
-                If tcpClnt.Connected Then
+                If tcpClnt.Connected AndAlso resultado > 0 Then
                     System.Console.WriteLine(BitConverter.ToString(bytes))
                     If resultado > 0 Then RaiseEvent DatosRecibidos(bytes)
                 Else

@@ -2,6 +2,13 @@ Module ModGeneral
 
     Public lstSixBit As New SortedList
 
+    Sub New()
+        ' AIS six-bit armouring: values 0 to 39 are "0" to "W", values 40 to 63 are "`" to "w".
+        For i As Integer = 0 To 63
+            lstSixBit.Add(CStr(ChrW(If(i < 40, i + 48, i + 56))), Convert.ToString(i, 2).PadLeft(6, "0"c))
+        Next
+    End Sub
+
     Public Function VerificarChecksum(ByVal tramaIn As String, ByRef chkCalculado As String) As Boolean
         Try
             Dim strRes As String = ""
