@@ -19,10 +19,9 @@ Public Class ConversionTests
 
     ' A Client as the start makes it, on a connection accepted from a feed on loopback.
     Private Shared Function NuevoCliente() As Client
-        Dim Escucha As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        Escucha.Start()
+        Dim Escucha As Net.Sockets.TcpListener = StartTests.Escuchar()
         Dim Feed As New Net.Sockets.TcpClient()
-        Feed.Connect(Net.IPAddress.Loopback, CType(Escucha.LocalEndpoint, Net.IPEndPoint).Port)
+        Feed.Connect(Net.IPAddress.Loopback, StartTests.Puerto(Escucha))
         NuevoCliente = New Client(Escucha.AcceptTcpClient())
         Escucha.Stop()
     End Function

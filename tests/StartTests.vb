@@ -2,12 +2,12 @@ Imports Xunit
 
 Public Class StartTests
 
-    Private Shared Function Escuchar() As Net.Sockets.TcpListener
+    Friend Shared Function Escuchar() As Net.Sockets.TcpListener
         Escuchar = New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
         Escuchar.Start()
     End Function
 
-    Private Shared Function Puerto(ByVal escucha As Net.Sockets.TcpListener) As Integer
+    Friend Shared Function Puerto(ByVal escucha As Net.Sockets.TcpListener) As Integer
         Return CType(escucha.LocalEndpoint, Net.IPEndPoint).Port
     End Function
 
@@ -25,10 +25,11 @@ Public Class StartTests
         Conexion.ReceiveTimeout = 10000
         Dim Salida As New IO.StreamReader(Conexion.GetStream())
 
-        Dim Feed As New Net.Sockets.TcpClient()
+        Dim Feed As Net.Sockets.TcpClient = Nothing
         Assert.True(Threading.SpinWait.SpinUntil(
             Function()
                 Try
+                    Feed = New Net.Sockets.TcpClient()
                     Feed.Connect(Net.IPAddress.Loopback, PuertoFeeds)
                     Return True
                 Catch ex As Net.Sockets.SocketException
