@@ -38,8 +38,8 @@ Public Class StartTests
             End Function, 10000))
         ' The start hands on LineReceived just after the Client is made, so the feed gives it that time.
         Threading.Thread.Sleep(200)
-        Dim Texto As String = ConversionTests.Fi51EnDosPartes(0) & vbCrLf & ConversionTests.Fi51EnDosPartes(1).Trim & vbCrLf &
-                              "$GPGGA,1,2*00" & vbCrLf
+        ' The second part already starts with the LF of the first part's CR-LF.
+        Dim Texto As String = String.Join(vbCr, ConversionTests.Fi51EnDosPartes) & vbCrLf & "$GPGGA,1,2*00" & vbCrLf
         Feed.GetStream().Write(Text.Encoding.ASCII.GetBytes(Texto), 0, Texto.Length)
         Feed.Close()
 
