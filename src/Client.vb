@@ -163,6 +163,7 @@ Public Sub Detectar_Mensaje6_Filipinas(ByVal TramaIn As String, ByRef MensajeErr
             Static PosTrama As Integer = 0
             Static StringOriginal As String = ""
             Static MensajePreguntaPendiente As Boolean = False
+            Static SecuenciaPendiente As String = ""
             Dim arrDatosTrama() As String
             Dim TramaSalida As String
             arrDatosTrama = Split(TramaIn, ",")
@@ -188,6 +189,7 @@ Public Sub Detectar_Mensaje6_Filipinas(ByVal TramaIn As String, ByRef MensajeErr
                         ' 2, and each later part lowers it by one. The message is emitted at 0, so
                         ' a one-part message is emitted at once.
                         PosTrama = CInt(arrDatosTrama(1) - 1)
+                        SecuenciaPendiente = arrDatosTrama(3)
                         Filedebug(New String() {TramaIn})
                         ' The eight characters after the first 87 are dropped here. The offsets in
                         ' the lstMsj tables therefore index this shortened bit string, not the
@@ -204,9 +206,10 @@ Public Sub Detectar_Mensaje6_Filipinas(ByVal TramaIn As String, ByRef MensajeErr
                     Exit Sub
                 End If
             Else
-                ' Later parts are appended in arrival order. Their part number and sequence id are
-                ' not compared; the only test is whether an assembly is under way.
+                ' Later parts are appended in arrival order while an assembly is under way. A part
+                ' with another sequence id belongs to another message and is skipped.
                 If StringOriginal.Length > 0 Then
+                    If arrDatosTrama(3) <> SecuenciaPendiente Then Exit Sub
                     Filedebug(New String() {TramaIn})
                     PosTrama -= 1
                     Dim TramaDecodificada As String = Decodificar_TramaAIS(arrDatosTrama(5))

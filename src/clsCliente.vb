@@ -69,10 +69,8 @@ Public Class clsCliente
             Stm = tcpClnt.GetStream
             Dim Lector As New Threading.Thread(AddressOf LeerSocket) With {.IsBackground = True}
             Lector.Start()
-            RaiseEvent ConexionRealizada()
-            ' ConexionRealizada is raised before this flag is set, so its handlers still see
-            ' EstoyConectado as False.
             m_EstoyConectado = True
+            RaiseEvent ConexionRealizada()
             Return True
         Catch ex As Exception
             Mensaje = ex.Message

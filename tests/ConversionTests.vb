@@ -45,6 +45,9 @@ Public Class ConversionTests
         Dim Salida As List(Of String) = Convertir(Fi51).mvarVectorDatosSalida
         Assert.Equal(Esperadas, Salida)
         Assert.Equal(Esperadas, Convertir(Fi51EnDosPartes).mvarVectorDatosSalida)
+        ' Parts of another two-part message with sequence id 2, received between the FI 51 parts.
+        Assert.Equal(Esperadas, Convertir("!AIVDM,2,1,2,B,53nFBv01SJ<thHp6220H4heHTf2222222222221?50:454o<`9QSlUDp,0*02",
+            Fi51EnDosPartes(0), "!AIVDM,2,2,2,B,888888888888880,2*25", Fi51EnDosPartes(1)).mvarVectorDatosSalida)
         For Each Trama As String In Salida
             Assert.True(VerificarChecksum(Trama, ""))
         Next
