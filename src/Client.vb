@@ -156,7 +156,7 @@ Public Class Client
             End SyncLock
         End If
     End Sub
-Public Sub Detectar_Mensaje6_Filipinas(ByVal TramaIn As String, ByRef MensajeError As String)
+    Public Sub Detectar_Mensaje6_Filipinas(ByVal TramaIn As String, ByRef MensajeError As String)
         Try
             ' Static locals persist between calls and are kept per Client instance, so each
             ' connection assembles its own multi-part message.
