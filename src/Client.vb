@@ -165,7 +165,7 @@ Public Class Client
             Static MensajePreguntaPendiente As Boolean = False
             Static SecuenciaPendiente As String = ""
             Dim arrDatosTrama() As String
-            Dim TramaSalida As String
+            Dim ChecksumCalculado As String
             arrDatosTrama = Split(TramaIn, ",")
             ' Only sentences with seven comma fields and one asterisk are handled. Anything else
             ' is dropped without setting MensajeError.
@@ -173,8 +173,8 @@ Public Class Client
             ' BuildString splits on CR only, so the LF of a CR-LF ending starts the next line.
             ' Trim removes it before the checksum check.
             TramaIn = TramaIn.Trim
-            TramaSalida = ""
-            If VerificarChecksum(TramaIn, TramaSalida) = False Then Exit Sub
+            ChecksumCalculado = ""
+            If VerificarChecksum(TramaIn, ChecksumCalculado) = False Then Exit Sub
             Dim Total As Integer = CInt(arrDatosTrama(1))
             Dim Parte As Integer = CInt(arrDatosTrama(2))
             If Parte = 1 Then
