@@ -188,7 +188,7 @@ Public Class Client
                         ' PosTrama counts the parts still expected. With a total of 3 it starts at
                         ' 2, and each later part lowers it by one. The message is emitted at 0, so
                         ' a one-part message is emitted at once.
-                        PosTrama = CInt(arrDatosTrama(1) - 1)
+                        PosTrama = Total - 1
                         SecuenciaPendiente = arrDatosTrama(3)
                         Filedebug(New String() {TramaIn})
                         ' The eight characters after the first 87 are dropped here. The offsets in
