@@ -138,7 +138,7 @@ Public Class clsCliente
                 ReDim Preserve bytes(resultado - 1)
                 If tcpClnt.Connected AndAlso resultado > 0 Then
                     System.Console.WriteLine(BitConverter.ToString(bytes))
-                    If resultado > 0 Then RaiseEvent DatosRecibidos(bytes)
+                    RaiseEvent DatosRecibidos(bytes)
                 Else
                     Exit While
                 End If
